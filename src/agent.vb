@@ -61,17 +61,17 @@ Friend NotInheritable Class yesndr
         i = 1
         tApp = 0
         emailadmin = ""
-        ' Counts characters after the last backslash of the assembly path. For "C:\dir\a.dll"
-        ' (length 12) the loop stops with tApp = 5.
-        Do Until (Mid(AppPath, Len(AppPath) - tLen, 1) = "\")
+        ' Counts characters after the last directory separator of the assembly path. For
+        ' "/dir/a.dll" (length 10) the loop stops with tApp = 5.
+        Do Until (Mid(AppPath, Len(AppPath) - tLen, 1) = IO.Path.DirectorySeparatorChar)
             tApp = tApp + 1
             tLen = tLen + 1
         Loop
 
-        ' Drops the last backslash and the file name: Remove(12 - 5 - 1, 6) on "C:\dir\a.dll"
-        ' leaves "C:\dir".
+        ' Drops the last separator and the file name: Remove(10 - 5 - 1, 6) on "/dir/a.dll"
+        ' leaves "/dir".
         AppPath = AppPath.Remove((Len(AppPath) - tApp) - 1, tApp + 1)
-        paramfile = AppPath & "\yesndrparams.bod"
+        paramfile = AppPath & IO.Path.DirectorySeparatorChar & "yesndrparams.bod"
         Try
             If IO.File.Exists(paramfile) = True Then
                 file_handler = New StreamReader(paramfile)
@@ -187,12 +187,12 @@ Friend NotInheritable Class yesndr
         tLen = 0
         tApp = 0
 
-        Do Until (Mid(AppPath, Len(AppPath) - tLen, 1) = "\")
+        Do Until (Mid(AppPath, Len(AppPath) - tLen, 1) = IO.Path.DirectorySeparatorChar)
             tApp = tApp + 1
             tLen = tLen + 1
         Loop
         AppPath = AppPath.Remove((Len(AppPath) - tApp) - 1, tApp + 1)
-        licfilelocation = AppPath & "\yesndrlicense.lic"
+        licfilelocation = AppPath & IO.Path.DirectorySeparatorChar & "yesndrlicense.lic"
         Try
             If File.Exists(licfilelocation) = True Then
                 file_handler = New StreamReader(licfilelocation)
