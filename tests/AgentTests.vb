@@ -34,15 +34,23 @@ Public Class AgentTests
         If settings Is Nothing Then File.Delete(settingsFile) Else File.WriteAllText(settingsFile, settings)
     End Sub
 
-    ' Submits a message as the host does: a new agent from the factory, then the event.
-    Private Function Submit(ByVal message As String) As MailItem
+    Private Shared Function Load(ByVal message As String) As MailItem
         Dim messageFile As String = Path.GetTempFileName()
         File.WriteAllText(messageFile, message)
-        Dim agent As RoutingAgent = New yesndr().CreateAgent(New SmtpServer())
         Dim item As New MailItem(messageFile)
-        agent.RaiseSubmittedMessage(New SubmittedMessageEventSource(), New QueuedMessageEventArgs(item))
         File.Delete(messageFile)
         Return item
+    End Function
+
+    ' Submits a message as the host does: a new agent from the factory, then the event.
+    Private Shared Function Submit(ByVal item As MailItem) As MailItem
+        Dim agent As RoutingAgent = New yesndr().CreateAgent(New SmtpServer())
+        agent.RaiseSubmittedMessage(New SubmittedMessageEventSource(), New QueuedMessageEventArgs(item))
+        Return item
+    End Function
+
+    Private Shared Function Submit(ByVal message As String) As MailItem
+        Return Submit(Load(message))
     End Function
 
     Private Shared Function ContentType(ByVal item As MailItem) As String
@@ -138,13 +146,9 @@ Public Class AgentTests
     <Fact>
     Public Sub ReportWithoutContentTypeStillGetsAdministratorCopy()
         WriteSettings("admin@example.com|1|0|0|0|0")
-        Dim messageFile As String = Path.GetTempFileName()
-        File.WriteAllText(messageFile, Ndr)
-        Dim item As New MailItem(messageFile)
-        File.Delete(messageFile)
+        Dim item As MailItem = Load(Ndr)
         item.Message.MimeDocument.RootPart.Headers.RemoveAll("Content-Type")
-        Dim agent As RoutingAgent = New yesndr().CreateAgent(New SmtpServer())
-        agent.RaiseSubmittedMessage(New SubmittedMessageEventSource(), New QueuedMessageEventArgs(item))
+        Submit(item)
         Assert.Equal("user@example.com,admin@example.com", Recipients(item))
         Assert.Null(item.Message.MimeDocument.RootPart.Headers.FindFirst("Content-Type"))
     End Sub
