@@ -75,7 +75,7 @@ Friend NotInheritable Class yesndr
         Try
             If IO.File.Exists(paramfile) = True Then
                 file_handler = New StreamReader(paramfile)
-                tam = file_handler.ReadToEnd()
+                tam = file_handler.ReadToEnd().TrimEnd(ControlChars.Cr, ControlChars.Lf)
                 file_handler.Close()
                 i = 1
                 ' Each field runs to the next "|" or the end of the text, and i then skips the
@@ -120,6 +120,8 @@ Friend NotInheritable Class yesndr
                     i = i + 1
                 Loop
                 i = i + 1
+            Else
+                emailadmin = "-1"
             End If
             ' Only the exact text "1" turns an option on. If the file is absent all five flags
             ' become False, so the True default of changeNDR does not survive.
@@ -149,6 +151,7 @@ Friend NotInheritable Class yesndr
                 keepOriginal = False
             End If
         Catch ex As Exception
+            emailadmin = "-1"
             firsttime = False
         End Try
         firsttime = False
@@ -378,8 +381,8 @@ Public Class MyAgent
         Dim inclEmail As New System.Text.RegularExpressions.Regex("\S+@\S+\.\S+")
 
 
-        ' Any exception is swallowed, so a failure leaves the message as it stood at that point,
-        ' with any recipient or header change already made.
+        ' Any exception is written to the error log, and the message stays as it stood at that
+        ' point, with any recipient or header change already made.
         Try
 
             If e.MailItem.Message.IsSystemMessage = True Then
@@ -427,7 +430,7 @@ Public Class MyAgent
             End If
 
         Catch ex As Exception
-
+            WriteToErrorLog(ex.Message)
         End Try
 
     End Sub
