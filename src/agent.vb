@@ -166,11 +166,11 @@ Friend NotInheritable Class yesndr
             IO.Directory.CreateDirectory("c:\agent\logs\")
         End If
         Dim fileStream As FileStream = New FileStream("c:\agent\logs\errlog.txt", FileMode.OpenOrCreate, FileAccess.ReadWrite)
-        Dim streamWriter As StreamWriter = New StreamWriter(CType(fileStream, Stream))
+        Dim streamWriter As StreamWriter = New StreamWriter(fileStream)
         streamWriter.Close()
         fileStream.Close()
         Dim fileStream2 As FileStream = New FileStream("c:\agent\logs\errlog.txt", FileMode.Append, FileAccess.Write)
-        Dim streamWriter2 As StreamWriter = New StreamWriter(CType(fileStream2, Stream))
+        Dim streamWriter2 As StreamWriter = New StreamWriter(fileStream2)
         streamWriter2.Write("NewLog: " + msg + Microsoft.VisualBasic.Chr(13) + Microsoft.VisualBasic.Chr(10))
         streamWriter2.Write("Date/Time: " + DateTime.Now.ToString() + Microsoft.VisualBasic.Chr(13) + Microsoft.VisualBasic.Chr(10))
         streamWriter2.Write("================================================" + Microsoft.VisualBasic.Chr(13) + Microsoft.VisualBasic.Chr(10))
@@ -373,12 +373,11 @@ Public Class MyAgent
     Private Sub MyEndofDataHandler(ByVal source As SubmittedMessageEventSource, ByVal e As QueuedMessageEventArgs) Handles MyBase.OnSubmittedMessage
         Dim document As MimeDocument = e.MailItem.Message.MimeDocument
         Dim nodeList As HeaderList = document.RootPart.Headers
-        Dim objectInternInfo As MimeNode = CType(nodeList.FindFirst("Content-Type"), MimeNode)
+        Dim objectInternInfo As MimeNode = nodeList.FindFirst("Content-Type")
         Dim NewContentType As New ContentTypeHeader
         NewContentType.Value = "multipart/alternative"
         Dim NewMixedContentType As New ContentTypeHeader
         NewMixedContentType.Value = "multipart/mixed"
-        Dim inclEmail As New System.Text.RegularExpressions.Regex("\S+@\S+\.\S+")
 
 
         ' Any exception is written to the error log, and the message stays as it stood at that
@@ -441,11 +440,11 @@ Public Class MyAgent
             IO.Directory.CreateDirectory("c:\agent\logs\")
         End If
         Dim fileStream As FileStream = New FileStream("c:\agent\logs\errlog.txt", FileMode.OpenOrCreate, FileAccess.ReadWrite)
-        Dim streamWriter As StreamWriter = New StreamWriter(CType(fileStream, Stream))
+        Dim streamWriter As StreamWriter = New StreamWriter(fileStream)
         streamWriter.Close()
         fileStream.Close()
         Dim fileStream2 As FileStream = New FileStream("c:\agent\logs\errlog.txt", FileMode.Append, FileAccess.Write)
-        Dim streamWriter2 As StreamWriter = New StreamWriter(CType(fileStream2, Stream))
+        Dim streamWriter2 As StreamWriter = New StreamWriter(fileStream2)
         streamWriter2.Write("NewLog: " + msg + Microsoft.VisualBasic.Chr(13) + Microsoft.VisualBasic.Chr(10))
         streamWriter2.Write("Date/Time: " + DateTime.Now.ToString() + Microsoft.VisualBasic.Chr(13) + Microsoft.VisualBasic.Chr(10))
         streamWriter2.Write("================================================" + Microsoft.VisualBasic.Chr(13) + Microsoft.VisualBasic.Chr(10))
