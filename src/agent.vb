@@ -47,7 +47,7 @@ Friend NotInheritable Class yesndr
     ''' address, NDR, IPNRN, relayed DR, DR, keep original.
     ''' </summary>
     Sub CheckParameters()
-        Dim tam As String = ""
+        Dim paramtext As String = ""
         Dim tLen, i, tApp As Integer
         Dim paramfile As String
         Dim file_handler As StreamReader
@@ -75,13 +75,13 @@ Friend NotInheritable Class yesndr
         Try
             If IO.File.Exists(paramfile) = True Then
                 file_handler = New StreamReader(paramfile)
-                tam = file_handler.ReadToEnd().TrimEnd(ControlChars.Cr, ControlChars.Lf)
+                paramtext = file_handler.ReadToEnd().TrimEnd(ControlChars.Cr, ControlChars.Lf)
                 file_handler.Close()
                 i = 1
                 ' Each field runs to the next "|" or the end of the text, and i then skips the
                 ' separator. A missing field reads as empty.
-                Do Until Mid(tam, i, 1) = "|" Or i > Len(tam)
-                    emailadmin = emailadmin & Mid(tam, i, 1)
+                Do Until Mid(paramtext, i, 1) = "|" Or i > Len(paramtext)
+                    emailadmin = emailadmin & Mid(paramtext, i, 1)
                     i = i + 1
                 Loop
                 ' An empty first field, as in "|1|0|0|0|1", becomes "-1", which the handler treats
@@ -91,32 +91,32 @@ Friend NotInheritable Class yesndr
                 End If
                 i = i + 1
                 'txtNDR
-                Do Until Mid(tam, i, 1) = "|" Or i > Len(tam)
-                    txtNDR = txtNDR & Mid(tam, i, 1)
+                Do Until Mid(paramtext, i, 1) = "|" Or i > Len(paramtext)
+                    txtNDR = txtNDR & Mid(paramtext, i, 1)
                     i = i + 1
                 Loop
                 i = i + 1
                 'txtIPNRN
-                Do Until Mid(tam, i, 1) = "|" Or i > Len(tam)
-                    txtIPNRN = txtIPNRN & Mid(tam, i, 1)
+                Do Until Mid(paramtext, i, 1) = "|" Or i > Len(paramtext)
+                    txtIPNRN = txtIPNRN & Mid(paramtext, i, 1)
                     i = i + 1
                 Loop
                 i = i + 1
                 'txtRelayedDR
-                Do Until Mid(tam, i, 1) = "|" Or i > Len(tam)
-                    txtRelayedDR = txtRelayedDR & Mid(tam, i, 1)
+                Do Until Mid(paramtext, i, 1) = "|" Or i > Len(paramtext)
+                    txtRelayedDR = txtRelayedDR & Mid(paramtext, i, 1)
                     i = i + 1
                 Loop
                 i = i + 1
                 'txtDR
-                Do Until Mid(tam, i, 1) = "|" Or i > Len(tam)
-                    txtDR = txtDR & Mid(tam, i, 1)
+                Do Until Mid(paramtext, i, 1) = "|" Or i > Len(paramtext)
+                    txtDR = txtDR & Mid(paramtext, i, 1)
                     i = i + 1
                 Loop
                 i = i + 1
                 'txtKEEP
-                Do Until Mid(tam, i, 1) = "|" Or i > Len(tam)
-                    txtKEEP = txtKEEP & Mid(tam, i, 1)
+                Do Until Mid(paramtext, i, 1) = "|" Or i > Len(paramtext)
+                    txtKEEP = txtKEEP & Mid(paramtext, i, 1)
                     i = i + 1
                 Loop
                 i = i + 1
