@@ -370,10 +370,10 @@ Public Class MyAgent
     ''' </summary>
     Const messageCountrToStop As Integer = 10
 
-    Private Sub MyEndofDataHandler(ByVal source As SubmittedMessageEventSource, ByVal e As QueuedMessageEventArgs) Handles MyBase.OnSubmittedMessage
+    Private Sub MySubmittedMessageHandler(ByVal source As SubmittedMessageEventSource, ByVal e As QueuedMessageEventArgs) Handles MyBase.OnSubmittedMessage
         Dim document As MimeDocument = e.MailItem.Message.MimeDocument
         Dim nodeList As HeaderList = document.RootPart.Headers
-        Dim objectInternInfo As MimeNode = nodeList.FindFirst("Content-Type")
+        Dim oldContentType As MimeNode = nodeList.FindFirst("Content-Type")
         Dim NewContentType As New ContentTypeHeader
         NewContentType.Value = "multipart/alternative"
         Dim NewMixedContentType As New ContentTypeHeader
@@ -395,7 +395,7 @@ Public Class MyAgent
                     End If
                     yesndr.messagesProcessed = yesndr.messagesProcessed + 1
                 End If
-                If Not IsDBNull(objectInternInfo) Then
+                If Not IsDBNull(oldContentType) Then
 
                     ' The administrator copy depends only on the address, not on changeNDR, and is
                     ' added before the content type is replaced.
@@ -407,21 +407,21 @@ Public Class MyAgent
                         ' With keepOriginal set, failed-delivery notices become multipart/mixed.
                         ' Every other case here uses multipart/alternative.
                         If yesndr.keepOriginal = True Then
-                            nodeList.ReplaceChild(NewMixedContentType, objectInternInfo)
+                            nodeList.ReplaceChild(NewMixedContentType, oldContentType)
                         Else
-                            nodeList.ReplaceChild(NewContentType, objectInternInfo)
+                            nodeList.ReplaceChild(NewContentType, oldContentType)
                         End If
                     End If
                     ' Each report class is checked separately and changes only when its own option
                     ' is "1" in the settings file.
                     If e.MailItem.Message.MapiMessageClass = "Report.IPM.Note.IPNRN" And yesndr.changeIPNRN = True Then
-                        nodeList.ReplaceChild(NewContentType, objectInternInfo)
+                        nodeList.ReplaceChild(NewContentType, oldContentType)
                     End If
                     If e.MailItem.Message.MapiMessageClass = "Report.IPM.Note.Relayed.DR" And yesndr.changeRelayedDR = True Then
-                        nodeList.ReplaceChild(NewContentType, objectInternInfo)
+                        nodeList.ReplaceChild(NewContentType, oldContentType)
                     End If
                     If e.MailItem.Message.MapiMessageClass = "Report.IPM.Note.DR" And yesndr.changeDR = True Then
-                        nodeList.ReplaceChild(NewContentType, objectInternInfo)
+                        nodeList.ReplaceChild(NewContentType, oldContentType)
                     End If
                 End If
 
